@@ -8,6 +8,7 @@ Imports Mono.Data.Sqlite
 Imports Xunit
 
 Public Class ClassPrinterTests
+    Implements IDisposable
     Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()) & "/"
     Private ReadOnly ansi As Encoding = Encoding.GetEncoding(1252)
 
@@ -27,10 +28,14 @@ Public Class ClassPrinterTests
         FunctionsLog.Logger = Nothing
     End Sub
 
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(folder, True)
+    End Sub
+
     Private Function Spool(ByVal port As String) As String
         Dim file As String = folder & port
         For i As Integer = 1 To 50
-            If IO.File.Exists(file) Then Exit For
+            If IO.File.Exists(file) AndAlso New FileInfo(file).Length > 0 Then Exit For
             Thread.Sleep(100)
         Next
         Return ansi.GetString(IO.File.ReadAllBytes(file))
