@@ -224,7 +224,7 @@ Public Class ClassPrinter
                 End Try
             End While
             dr.Close()
-            If text Is Nothing Then text = "-" & vbCrLf
+            If text = "" Then text = "-" & vbCrLf
 
             SqlToText = text
         Catch
@@ -246,6 +246,7 @@ Public Class ClassPrinter
 
         Catch
             Debug.WriteLine("ClassPrinter.writeFile:" & Err.Description)
+            Throw
         End Try
     End Sub
 
@@ -257,6 +258,7 @@ Public Class ClassPrinter
 
         Catch
             Debug.WriteLine("ClassPrinter.appendFile:" & Err.Description)
+            Throw
         End Try
     End Sub
 
@@ -440,6 +442,7 @@ Public Class ClassPrinter
             Next
 
         Next
+        b1.Dispose()
 
         erg = erg & JUSTIFICATION_CENTER
 
