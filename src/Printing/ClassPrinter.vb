@@ -115,7 +115,7 @@ Public Class ClassPrinter
     Public Sub PrintFile(ByVal filename As String, Optional ByVal printer As String = Nothing)
         Dim cmd As String
         Dim printerPort As String
-        If Me.HW_CONFIG = 3 Or Me.HW_CONFIG = 4 Then
+        If Me.HW_CONFIG = HW_CONFIG_3 Or Me.HW_CONFIG = HW_CONFIG_4 Then
             printerPort = "/d:lpt3"
 
             Try
@@ -287,11 +287,11 @@ Public Class ClassPrinter
     Public Const PRINT_MODE As String = ESC & "!0"
     Public Const IMAGE_MODE As String = ESC & "*"
 
-    Public Const BoldOn As String = Chr(27) & "E" & Chr(1)
-    Public Const BoldOff As String = Chr(27) & "E" & Chr(0)
+    Public Const BoldOn As String = ESC & "E" & Chr(1)
+    Public Const BoldOff As String = ESC & "E" & NUL
 
-    Public Const DoubleOn As String = CHR(29) &"!"& CHR(17)
-    Public Const DoubleOff As String = CHR(29) &"!"& CHR(0)
+    Public Const DoubleOn As String = GS & "!" & Chr(17)
+    Public Const DoubleOff As String = GS & "!" & NUL
 
     Public Const Buzzer As String =  ""
 
