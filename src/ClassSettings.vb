@@ -10,15 +10,15 @@ Public Class ClassSettings
     Public Shared Function GetFileName() As String
 
 
-        Dim cmdState As String() = Environment.GetCommandLineArgs.ToArray
+        Dim commandLineArgs As String() = Environment.GetCommandLineArgs
 
    
-        For Each s In cmdState
+        For Each s In commandLineArgs
             If s.StartsWith("configfile") Then
                 Return s.Split("=")(1)
             End If
         Next
-        If cmdState.Contains("localconfig") Then
+        If commandLineArgs.Contains("localconfig") Then
             GetFileName = "IntraSell_Net_Settings.xml"
         Else
             GetFileName = DEFAULT_FILENAME
@@ -27,10 +27,10 @@ Public Class ClassSettings
 
     Public Shared Function GetDataPath() As String
 
-        Dim cmdState As String() = Environment.GetCommandLineArgs.ToArray
+        Dim commandLineArgs As String() = Environment.GetCommandLineArgs
 
 
-        For Each s In cmdState
+        For Each s In commandLineArgs
             If s.StartsWith("data") Then
                 Return s.Split("=")(1)
             End If
@@ -49,25 +49,18 @@ Public Class ClassSettings
     End Sub
 
     Public Function ReadBoolean(ByVal key As String) As Boolean
-        Dim erg As Boolean
         Try
-            erg = Read(key)
-            Return erg
+            Return Read(key)
         Catch ex As Exception
-            erg = False
-            Return erg
+            Return False
         End Try
     End Function
 
     Public Function Read(ByVal key As String) As String
 
-        Dim foundRow As Boolean
-
         Try
 
             Load()
-
-            foundRow = False
 
            
             For Each sr As dsSettings.SettingsRow In data
