@@ -1,4 +1,3 @@
-Imports System.Configuration
 Imports System.Data.OleDb
 Imports System.Threading
 Imports System.Drawing
@@ -87,16 +86,12 @@ Public Class ClassPrinter
         Me.connString = cString
         HW_CONFIG = hw_conf
 
-        Dim myAppSettings As New AppSettingsReader()
-
     End Sub
 
     Public Sub New(ByVal cString As String, ByVal hw_conf As Integer, ByRef logoImg As Image)
         Me.connString = cString
         HW_CONFIG = hw_conf
         Me.logoImage = logoImg
-
-        Dim myAppSettings As New AppSettingsReader
 
     End Sub
 
@@ -377,9 +372,6 @@ Public Class ClassPrinter
 
     Public Function LoadImageToPOSPrinter(ByVal img As Image, Optional ByVal printFileImmediately As Boolean = True) As String
 
-
-        Dim x As Integer
-        Dim y As Integer
 
         Dim y8 As Integer ' Merkt sich die aktuelle ganze Reihe y8*8
         Dim b As Integer ' Der Byte-Wert, den der Drucker versteht
